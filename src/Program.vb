@@ -277,7 +277,7 @@ Module Program
     Dim pkceRepo As New PkceRepository(connStr)
     Dim latest = pkceRepo.LoadLatest()
 
-    If String.IsNullOrWhiteSpace(latest.verifier) Then
+    If String.IsNullOrWhiteSpace(latest.CodeVerifier) Then
       Console.WriteLine("PKCE verifier introuvable. Relance auth-url et recommence.")
       Exit Sub
     End If
@@ -291,7 +291,7 @@ Module Program
           config("Sellsy:ClientSecret"),
           config("Sellsy:RedirectUri"),
           code,
-          latest.verifier
+          latest.CodeVerifier
       ).GetAwaiter().GetResult()
 
       ' 3) Sauvegarder token en DB

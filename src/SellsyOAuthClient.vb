@@ -95,7 +95,7 @@ Public Class SellsyOAuthClient
     ''' Rafraîchit le token en utilisant le refresh_token
     ''' </summary>
     Public Async Function RefreshTokenAsync(clientId As String, clientSecret As String,
-                                            refreshToken As String) As Task(Of (AccessToken As String, NewRefreshToken As String, ExpiresAtUtc As DateTime?))
+                                            refreshToken As String) As Task(Of (AccessToken As String, RefreshToken As String, ExpiresAtUtc As DateTime?))
         Dim url = "https://login.sellsy.com/oauth2/access-tokens"
         ' No redirect URI or verifier is sent; the stored refresh token and the client credentials
         ' are all this grant uses.
