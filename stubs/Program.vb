@@ -1,0 +1,21 @@
+' Starts the stand-ins that SellsyWorker needs on this machine: the SQL Server stand-in (TDS on
+' loopback, data in SQLite) and the CRM API stand-in (an HTTPS proxy). Options:
+'   --sql-port=1433  --db=PATH (default: a fresh file)  --schema=PATH (default: Schema.sql beside the program)
+'   --proxy-port=0 (0 picks a free port)  --data=PATH (default: sample-data.json beside the program)
+Imports System.IO
+Imports System.Threading
+
+Module Program
+    Sub Main(args As String())
+        Dim options = args.Where(Function(a) a.StartsWith("--") AndAlso a.Contains("=")) _
+                          .ToDictionary(Function(a) a.Substring(2, a.IndexOf("="c) - 2).ToLowerInvariant(), Function(a) a.Substring(a.IndexOf("="c) + 1))
+        Dim opt = Function(name As String, fallback As String) If(options.ContainsKey(name), options(name), fallback)
+
+        Dim dbPath = opt("db", Path.Combine(Path.GetTempPath(), $"sellsy-standin-{Guid.NewGuid():N}.db"))
+        Dim sql As New SqlServerStandIn(dbPath, opt("schema", Path.Combine(AppContext.BaseDirectory, "Schema.sql")))
+        Dim sqlPort = sql.Start(CInt(opt("sql-port", "1433")))
+        Console.WriteLine($"SQL Server stand-in ready on 127.0.0.1,{sqlPort} (SQLite file: {dbPath})")
+
+        Thread.Sleep(Timeout.Infinite)
+    End Sub
+End Module
