@@ -46,17 +46,7 @@ Public Class CrmApiStandIn
 
     ''' <summary>Listens on 127.0.0.1 (port 0 picks a free one) and returns the port in use.</summary>
     Public Function Start(port As Integer) As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Thread(Sub()
-                                Do
-                                    Dim client = listener.AcceptTcpClient()
-                                    Dim serveThread As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                                    serveThread.Start()
-                                Loop
-                            End Sub) With {.IsBackground = True}
-        t.Start()
-        Return CType(listener.LocalEndpoint, IPEndPoint).Port
+        Return Listen(port, AddressOf Serve)
     End Function
 
     Private Sub Serve(client As TcpClient)
@@ -243,7 +233,7 @@ Public Class CrmApiStandIn
 
         Select Case value("grant_type")
             Case "authorization_code"
-                Dim bound As (ClientId As String, RedirectUri As String, Challenge As String)
+                Dim bound As (ClientId As String, RedirectUri As String, Challenge As String) = Nothing
                 If Not _codes.TryGetValue(value("code"), bound) Then Return (400, ErrorBody("invalid_grant", "unknown or used code"), Nothing)
                 _codes.Remove(value("code"))
                 If bound.ClientId <> value("client_id") OrElse bound.RedirectUri <> value("redirect_uri") Then

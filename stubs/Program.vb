@@ -4,6 +4,8 @@
 '   --proxy-port=3128 (0 picks a free port, as does --sql-port=0)  --data=PATH (default: sample-data.json beside the program)
 '   --cert=PATH (where the proxy's certificate is written as PEM; default: a fresh temporary file)
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Threading
 
 Module Program
@@ -26,4 +28,19 @@ Module Program
 
         Thread.Sleep(Timeout.Infinite)
     End Sub
+
+    ''' <summary>Listens on 127.0.0.1 (port 0 picks a free one), serves each client on its own thread and returns the port.</summary>
+    Public Function Listen(port As Integer, serve As Action(Of TcpClient)) As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Dim accepting As New Thread(Sub()
+                                        Do
+                                            Dim client = listener.AcceptTcpClient()
+                                            Dim serving As New Thread(Sub() serve(client)) With {.IsBackground = True}
+                                            serving.Start()
+                                        Loop
+                                    End Sub) With {.IsBackground = True}
+        accepting.Start()
+        Return CType(listener.LocalEndpoint, IPEndPoint).Port
+    End Function
 End Module
