@@ -126,6 +126,14 @@ Public Class CrmApiStandIn
         Return result
     End Function
 
+    Private Shared Function Field(values As Dictionary(Of String, String), name As String) As String
+        Return If(values.ContainsKey(name), values(name), "")
+    End Function
+
+    Private Shared Function NewSecret(byteCount As Integer) As String
+        Return Convert.ToHexString(RandomNumberGenerator.GetBytes(byteCount)).ToLowerInvariant()
+    End Function
+
     Private Shared Function ErrorBody(code As String, description As String) As String
         Return New JsonObject From {{"error", code}, {"error_description", description}}.ToJsonString()
     End Function
@@ -203,7 +211,7 @@ Public Class CrmApiStandIn
 
     ''' <summary>Stands in for the sign-in page: a valid request is answered with a 302 carrying a new single-use code.</summary>
     Private Function Authorize(query As Dictionary(Of String, String)) As (Integer, String, String)
-        Dim value = Function(name As String) If(query.ContainsKey(name), query(name), "")
+        Dim value = Function(name As String) Field(query, name)
         Dim client = FindClient(value("client_id"))
         Dim problem As String = Nothing
         If value("response_type") <> "code" Then
@@ -217,7 +225,7 @@ Public Class CrmApiStandIn
         End If
         If problem IsNot Nothing Then Return (400, ErrorBody("invalid_request", problem), Nothing)
 
-        Dim code = Convert.ToHexString(RandomNumberGenerator.GetBytes(16)).ToLowerInvariant()
+        Dim code = NewSecret(16)
         _codes(code) = (value("client_id"), value("redirect_uri"), value("code_challenge"))
         Dim location = value("redirect_uri") & If(value("redirect_uri").Contains("?"c), "&", "?") & "code=" & code
         If value("state") <> "" Then location &= "&state=" & Uri.EscapeDataString(value("state"))
@@ -225,7 +233,7 @@ Public Class CrmApiStandIn
     End Function
 
     Private Function IssueTokens(form As Dictionary(Of String, String)) As (Integer, String, String)
-        Dim value = Function(name As String) If(form.ContainsKey(name), form(name), "")
+        Dim value = Function(name As String) Field(form, name)
         Dim client = FindClient(value("client_id"))
         If client Is Nothing OrElse client("client_secret").ToString() <> value("client_secret") Then
             Return (401, ErrorBody("invalid_client", "unknown client or wrong client_secret"), Nothing)
@@ -251,8 +259,8 @@ Public Class CrmApiStandIn
                 Return (400, ErrorBody("unsupported_grant_type", value("grant_type")), Nothing)
         End Select
 
-        Dim accessToken = Convert.ToHexString(RandomNumberGenerator.GetBytes(24)).ToLowerInvariant()
-        Dim refreshToken = Convert.ToHexString(RandomNumberGenerator.GetBytes(24)).ToLowerInvariant()
+        Dim accessToken = NewSecret(24)
+        Dim refreshToken = NewSecret(24)
         _accessTokens.Add(accessToken)
         _refreshTokens(refreshToken) = value("client_id")
         Dim expiresIn = If(_data("expires_in") Is Nothing, 3600, CInt(_data("expires_in").GetValue(Of Integer)()))
