@@ -220,6 +220,7 @@ Module Program
         runStagingRepo.MarkRunEnded(runId, "INFO", "START SyncCreditNotes")
         SyncCreditNotesInitial(runId, connStr, token.AccessToken)
 
+        runStagingRepo.MarkRunEnded(runId, "SUCCESS", "Run terminé avec succès")
         LogInfo("Run terminé avec succès")
 
       End Using
@@ -455,8 +456,8 @@ Module Program
         End If
 
         Dim sellsyCreated As DateTime? = Nothing
-        ' Nothing when created is missing or does not parse; otherwise the parsed value is tagged
-        ' as UTC.
+        ' Nothing when created is missing or does not parse; otherwise the parsed value, converted
+        ' when it carries an offset, is tagged as UTC.
         sellsyCreated = GetDateTimeUtcSafe(itemEl, "created")
 
         stagingRepo.UpsertCompany(
@@ -997,15 +998,15 @@ Module Program
   End Function
 
   ''' <summary>
-  ''' Unlike GetDateTimeOffsetUtcSafe, there is no conversion: the parsed clock time is kept and
-  ''' only its kind is set to UTC.
+  ''' A string with an offset is converted to UTC, like in GetDateTimeOffsetUtcSafe. Without one,
+  ''' there is no conversion: the parsed clock time is kept and only its kind is set to UTC.
   ''' </summary>
   Private Function GetDateTimeUtcSafe(obj As JsonElement, prop As String) As DateTime?
     Dim s = GetStringSafe(obj, prop)
     If String.IsNullOrWhiteSpace(s) Then Return Nothing
 
     Dim d As DateTime
-    If DateTime.TryParse(s, d) Then Return DateTime.SpecifyKind(d, DateTimeKind.Utc)
+    If DateTime.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.AdjustToUniversal, d) Then Return DateTime.SpecifyKind(d, DateTimeKind.Utc)
     Return Nothing
 
   End Function

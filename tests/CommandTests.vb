@@ -52,7 +52,9 @@ Public Class CommandTests
         h.SignIn()
         Assert.Contains("Run terminé avec succès", h.RunOnce())
 
-        Dim runId = Assert.Single(h.Rows("SELECT RunId FROM dbo.SellsySyncRun"))(0)
+        Dim run = Assert.Single(h.Rows("SELECT RunId, Status, Message FROM dbo.SellsySyncRun"))
+        Assert.Equal(New Object() {"SUCCESS", "Run terminé avec succès"}, {run(1), run(2)})
+        Dim runId = run(0)
         Assert.Equal(105, CInt(h.Scalar("SELECT COUNT(*) FROM dbo.SellsyCompany_Staging")))
         Dim company = Assert.Single(h.Rows("SELECT Name, CompanyType, IsArchived, CreatedAtSellsyUtc FROM dbo.SellsyCompany_Staging WHERE SellsyCompanyId = N'1105'"))
         Assert.Equal({"Company 105", "client", False, New DateTime(2024, 1, 1)}, company)
