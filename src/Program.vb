@@ -4,7 +4,6 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
-Imports System.Reflection
 Imports System.Text.Json
 Imports System.Threading
 
@@ -29,7 +28,7 @@ Module Program
   ''' </summary>
   Sub Main(args As String())
 
-    Dim asm = GetType(Microsoft.Data.SqlClient.SqlConnection).Assembly
+    Dim asm = GetType(SqlConnection).Assembly
     Console.WriteLine("SqlClient: " & asm.FullName)
 
     Dim loc As String = ""
@@ -382,7 +381,7 @@ Module Program
       ' JsonDocument.Parse.
       If Not resp.IsSuccessStatusCode Then
         ' stop + message (log déjà fait plus haut si tu l’as, sinon on le voit dans SellsyApiLog)
-        Throw New InvalidOperationException($"Sellsy companies failed HTTP {(CInt(resp.StatusCode))} (voir SellsyApiLog).")
+        Throw New InvalidOperationException($"Sellsy companies failed HTTP {CInt(resp.StatusCode)} (voir SellsyApiLog).")
       End If
 
       ' 4) Parse + extraction
@@ -455,10 +454,9 @@ Module Program
           isArchived = isArchivedEl.GetBoolean()
         End If
 
-        Dim sellsyCreated As DateTime? = Nothing
         ' Nothing when created is missing or does not parse; otherwise the parsed value, converted
         ' when it carries an offset, is tagged as UTC.
-        sellsyCreated = GetDateTimeUtcSafe(itemEl, "created")
+        Dim sellsyCreated As DateTime? = GetDateTimeUtcSafe(itemEl, "created")
 
         stagingRepo.UpsertCompany(
             sellsyId,
@@ -567,7 +565,7 @@ Module Program
 
       'Check API status = 200
       If Not resp.IsSuccessStatusCode Then
-        Throw New InvalidOperationException($"Invoices search failed HTTP {(CInt(resp.StatusCode))} (voir SellsyApiLog).")
+        Throw New InvalidOperationException($"Invoices search failed HTTP {CInt(resp.StatusCode)} (voir SellsyApiLog).")
       End If
 
       Dim parsed = ParseIdsAndOffset(body)
@@ -649,7 +647,7 @@ Module Program
       apiLog.InsertApiLog(runId, "CreditNoteSearch", Nothing, "POST", url, CInt(resp.StatusCode), Nothing, body, Nothing)
 
       If Not resp.IsSuccessStatusCode Then
-        Throw New InvalidOperationException($"Credit notes search failed HTTP {(CInt(resp.StatusCode))} (voir SellsyApiLog).")
+        Throw New InvalidOperationException($"Credit notes search failed HTTP {CInt(resp.StatusCode)} (voir SellsyApiLog).")
       End If
 
       Dim parsed = ParseIdsAndOffset(body)
@@ -668,7 +666,7 @@ Module Program
 
         If detailResp.IsSuccessStatusCode Then
           UpsertCreditNoteFromDetailJson(staging, detailBody)
-          Threading.Thread.Sleep(200)
+          Thread.Sleep(200)
         End If
 
       Next
@@ -1022,8 +1020,8 @@ Module Program
     Dim d As Decimal
     If Decimal.TryParse(
             s,
-            Globalization.NumberStyles.Any,
-            Globalization.CultureInfo.InvariantCulture,
+            NumberStyles.Any,
+            CultureInfo.InvariantCulture,
             d) Then
       Return d
     End If

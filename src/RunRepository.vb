@@ -24,8 +24,8 @@ INSERT INTO dbo.SellsySyncRun (RunId, Status, MachineName, UserName)
 VALUES (@RunId, N'STARTED', @MachineName, @UserName);", conn)
 
                 cmd.Parameters.Add("@RunId", SqlDbType.UniqueIdentifier).Value = runId
-                cmd.Parameters.Add("@MachineName", SqlDbType.NVarChar, 128).Value = CType(machineName, Object)
-                cmd.Parameters.Add("@UserName", SqlDbType.NVarChar, 128).Value = CType(userName, Object)
+                cmd.Parameters.Add("@MachineName", SqlDbType.NVarChar, 128).Value = machineName
+                cmd.Parameters.Add("@UserName", SqlDbType.NVarChar, 128).Value = userName
 
                 cmd.ExecuteNonQuery()
             End Using

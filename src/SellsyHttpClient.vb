@@ -26,8 +26,7 @@ Public Class SellsyHttpClient
         req.Headers.Accept.Clear()
         req.Headers.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
 
-        Dim resp As HttpResponseMessage = Await _http.SendAsync(req)
-        Return resp
+        Return Await _http.SendAsync(req)
     End Function
 
     Public Async Function PostJsonAsync(url As String, bearerToken As String, jsonBody As String) As Task(Of HttpResponseMessage)
