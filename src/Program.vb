@@ -149,7 +149,6 @@ Module Program
 
       ' 1) Logging
       Dim runRepo As New RunRepository(connStr)
-      Dim apiLog As New ApiLogRepository(connStr)
 
       ' The start row is written before the lock attempt, so even a skipped run leaves a trace
       ' under its runId.
@@ -198,9 +197,7 @@ Module Program
         'Call TLS
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        'Create RunRepository
-        Dim runStagingRepo As New RunRepository(connStr)
-        runStagingRepo.MarkRunEnded(runId, "INFO", "START SyncCompanies")
+        runRepo.MarkRunEnded(runId, "INFO", "START SyncCompanies")
 
         'Call SyncCompany
         SyncCompaniesToStaging(runId, connStr, config, token.AccessToken)
@@ -208,7 +205,7 @@ Module Program
         '------------------------INVOICES-------------------------
 
         ' -> Invoices initial load (full) + logs dans SellsyApiLog
-        runStagingRepo.MarkRunEnded(runId, "INFO", "START SyncInvoices")
+        runRepo.MarkRunEnded(runId, "INFO", "START SyncInvoices")
         ' Invoices and credit notes use the access token obtained at the start of the run; no
         ' refresh happens between phases.
         SyncInvoicesInitial(runId, connStr, token.AccessToken)
@@ -216,10 +213,10 @@ Module Program
         '------------------------CREDITNOTES-------------------------
 
         ' -> Credit notes initial load (full) + logs dans SellsyApiLog
-        runStagingRepo.MarkRunEnded(runId, "INFO", "START SyncCreditNotes")
+        runRepo.MarkRunEnded(runId, "INFO", "START SyncCreditNotes")
         SyncCreditNotesInitial(runId, connStr, token.AccessToken)
 
-        runStagingRepo.MarkRunEnded(runId, "SUCCESS", "Run terminé avec succès")
+        runRepo.MarkRunEnded(runId, "SUCCESS", "Run terminé avec succès")
         LogInfo("Run terminé avec succès")
 
       End Using
@@ -818,7 +815,7 @@ Module Program
 
   ''' <summary>
   ''' Same mapping as for invoices, without a due date or deposit flag. The document's date goes
-  ''' into the invoiceDate argument.
+  ''' into the docDate argument.
   ''' </summary>
   Private Sub UpsertCreditNoteFromDetailJson(repo As SellsyCreditNoteStagingRepository, detailJson As String)
 
@@ -830,7 +827,7 @@ Module Program
 
       Dim documentNumber = GetStringSafe(root, "number")
       Dim status = GetStringSafe(root, "status")
-      Dim invoiceDate = GetDateSafe(root, "date")
+      Dim docDate = GetDateSafe(root, "date")
       Dim sellsyCreated = GetDateTimeOffsetUtcSafe(root, "created")
 
       Dim totalWithoutTax As Decimal?, totalWithTax As Decimal?
@@ -859,7 +856,7 @@ Module Program
               sellsyId,
               documentNumber,
               status,
-              invoiceDate,
+              docDate,
               sellsyCreated,
               currency,
               totalWithTax,
